@@ -2,6 +2,10 @@ Imports System.Runtime.InteropServices
 
 Module ModuleASProtect
 
+    Declare Unicode Function GetModuleHandle Lib "kernel32" Alias "GetModuleHandleW" (ByVal lpModuleName As String) As IntPtr
+    Declare Unicode Function LoadLibrary Lib "kernel32" Alias "LoadLibraryW" (ByVal lpLibFileName As String) As IntPtr
+    Declare Ansi Function GetProcAddress Lib "kernel32" (ByVal hModule As IntPtr, ByVal lpProcName As String) As IntPtr
+
     ''' <summary>
     ''' Field order and sizes must match the native structure. Each flag is marshalled as a one-byte
     ''' I1 rather than the default four-byte BOOL, so the block is 8 bytes: ModeId plus seven flags.

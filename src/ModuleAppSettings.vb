@@ -64,7 +64,7 @@ Friend Module ModuleAppSettings
         End If
 
         ' Any nonzero DWORD turns the regional flag on.
-        RU_version = (GetDword(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Modem", "RU", 0, False, True) <> 0) '_INI_FROM_OS_RU
+        RU_version = (GetDword(New IntPtr(HKEY_LOCAL_MACHINE), "SOFTWARE\SolmeNex\T38Modem", "RU", 0, False, True) <> 0) '_INI_FROM_OS_RU
 
     End Sub
 
@@ -81,7 +81,7 @@ Friend Module ModuleAppSettings
         Dim className, keyLower As String
         Dim findName As String = "SolmeNex"
         lenFind = Len(findName)
-        Dim hRoot As IntPtr = HKEY_LOCAL_MACHINE
+        Dim hRoot As IntPtr = New IntPtr(HKEY_LOCAL_MACHINE)
         Dim keyName As String
         Dim subKey As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall"
         ' &H20019 is KEY_READ.
@@ -110,7 +110,7 @@ Friend Module ModuleAppSettings
             End If
         Loop While ret = ERROR_SUCCESS
         If keyName <> "" Then
-            Return GetRegValue(HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & keyName, "InstallLocation", "", False, True)
+            Return GetRegValue(New IntPtr(HKEY_LOCAL_MACHINE), "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & keyName, "InstallLocation", "", False, True)
         End If
         Return ""
     End Function

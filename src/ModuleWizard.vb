@@ -576,7 +576,7 @@ Module ModuleWizard
                                 End If
                             End If
                             If dlg.ShowDialog(GetParent(hwndDlg)) = System.Windows.Forms.DialogResult.OK Then
-                                SendMessage_String(GetDlgItem(hwndDlg, 1023), WM_SETTEXT, 0, dlg.Folder)
+                                SendMessage_String(GetDlgItem(hwndDlg, 1023), WM_SETTEXT, 0, (dlg.Folder))
                             End If
                         End Using
                     Else
@@ -833,7 +833,7 @@ Module ModuleWizard
                                 End If
                             End If
                             If dlg.ShowDialog(GetParent(hwndDlg)) = System.Windows.Forms.DialogResult.OK Then
-                                SendMessage_String(GetDlgItem(hwndDlg, 1041), WM_SETTEXT, 0, dlg.Folder)
+                                SendMessage_String(GetDlgItem(hwndDlg, 1041), WM_SETTEXT, 0, (dlg.Folder))
                             End If
                         End Using
                     Else
@@ -1134,6 +1134,67 @@ Module ModuleWizard
 #Region "Wizard"
 
     ''' <summary>
+    ''' The sheet callback handed to native code, kept referenced while the sheet exists.
+    ''' </summary>
+    Private PropSheetCallback As PropSheetProc
+
+    ''' <summary>
+    ''' Builds the nine pages and runs the wizard; PropertySheet returns when it closes. Page N runs
+    ''' IntPageNDlgProc from template 201 + N on Vista and later, 101 + N before. Pages without a
+    ''' subtitle (Welcome, the completion pages, Cannot Continue) hide the header before Vista,
+    ''' where their procedures show the title themselves.
+    ''' </summary>
+    Public Sub CreateMyWizard()
+        DlgProc0 = AddressOf IntPage0DlgProc
+        DlgProc1 = AddressOf IntPage1DlgProc
+        DlgProc2 = AddressOf IntPage2DlgProc
+        DlgProc3 = AddressOf IntPage3DlgProc
+        DlgProc4 = AddressOf IntPage4DlgProc
+        DlgProc5 = AddressOf IntPage5DlgProc
+        DlgProc6 = AddressOf IntPage6DlgProc
+        DlgProc7 = AddressOf IntPage7DlgProc
+        DlgProc8 = AddressOf IntPage8DlgProc
+        Dim procs() As m_CommonDialog.DialogProc = {DlgProc0, DlgProc1, DlgProc2, DlgProc3, DlgProc4, DlgProc5, DlgProc6, DlgProc7, DlgProc8}
+        Dim titles() As IntPtr = {ptr_Page_Welcome_HeaderTitle, ptr_Page_BackupOrRestore_HeaderTitle, ptr_Page_BackupOptions_HeaderTitle, ptr_Page_BackupPathAndName_HeaderTitle, ptr_Page_BackupCompleted_HeaderTitle, ptr_Page_RestorePath_HeaderTitle, ptr_Page_RestoreOptions_HeaderTitle, ptr_Page_RestoreCompleted_HeaderTitle, ptr_Page_CannotContinue_HeaderTitle}
+        Dim subTitles() As IntPtr = {IntPtr.Zero, ptr_Page_BackupOrRestore_HeaderSubTitle, ptr_Page_BackupOptions_HeaderSubTitle, ptr_Page_BackupPathAndName_HeaderSubTitle, IntPtr.Zero, ptr_Page_RestorePath_HeaderSubTitle, ptr_Page_RestoreOptions_HeaderSubTitle, IntPtr.Zero, IntPtr.Zero}
+        Dim hInstance As IntPtr = Marshal.GetHINSTANCE(GetType(ModuleWizard).Module)
+
+        For intPage As Integer = 0 To 8
+            Dim psp As New PROPSHEETPAGE
+            psp.dwSize = Marshal.SizeOf(psp)
+            psp.hInstance = hInstance
+            psp.Union_pszTemplate_pResource = New IntPtr(CInt(IIf(sys_WinVista = True, 201, 101)) + intPage)
+            psp.pfnDlgProc = procs(intPage)
+            psp.pszTitle = ptr_Caption
+            If sys_WinVista = False And subTitles(intPage) = IntPtr.Zero Then
+                psp.dwFlags = PSP_USETITLE Or PSP_HIDEHEADER
+            Else
+                psp.dwFlags = PSP_USETITLE Or PSP_USEHEADERTITLE
+                psp.pszHeaderTitle = titles(intPage)
+                If subTitles(intPage) <> IntPtr.Zero Then
+                    psp.dwFlags = psp.dwFlags Or PSP_USEHEADERSUBTITLE
+                    psp.pszHeaderSubTitle = subTitles(intPage)
+                End If
+            End If
+            ahpsp(intPage) = CreatePropertySheetPage(psp)
+        Next
+
+        PropSheetCallback = AddressOf PropSheetProcMy
+        Dim psh As New PROPSHEETHEADER
+        psh.dwSize = Marshal.SizeOf(psh)
+        psh.dwFlags = PSH_USECALLBACK Or IIf(sys_WinVista = True, PSH_WIZARD Or PSH_AEROWIZARD, PSH_WIZARD97)
+        psh.hInstance = hInstance
+        psh.pszCaption = ptr_Caption
+        psh.nPages = 9
+        psh.pfnCallback = PropSheetCallback
+        ' The page handles are pinned while the sheet reads them.
+        Dim hPages As GCHandle = GCHandle.Alloc(ahpsp, GCHandleType.Pinned)
+        psh.Union_ppsp_phpage = hPages.AddrOfPinnedObject()
+        PropertySheet(psh)
+        hPages.Free()
+    End Sub
+
+    ''' <summary>
     ''' Property sheet callback. On PSCB_PRECREATE, lParam points at the sheet's in-memory dialog
     ''' template, which can be edited before the window is built. The same value, 0, is returned for
     ''' every message.
@@ -1188,7 +1249,7 @@ Module ModuleWizard
                 If sys_WinVista = True Then
                     SetWindowLong(hwndDlg, -16, GetWindowLong(hwndDlg, -16) And Not &H80000)
                 End If
-                CreateTheButton(hwndDlg, 0, 0, 0, 0, &H40000001, "SolmeNex T.38 Modem Backup or Restore Wizard mnbvcxz")
+                CreateTheButton(hwndDlg, 0, 0, 0, 0, &H40000001, WINDOWTITLE_BACKUP_RESTORE_WIZARD_CHILD)
         End Select
         Return 0
     End Function

@@ -379,6 +379,7 @@ Friend Module m_IFileDialog
         <MarshalAs(UnmanagedType.LPWStr)> Dim pszSpec As String
     End Structure
 
+    Friend NotInheritable Class FOS
     Public Const FOS_OVERWRITEPROMPT As UInt32 = &H2
     Public Const FOS_STRICTFILETYPES As UInt32 = &H4
     Public Const FOS_NOCHANGEDIR As UInt32 = &H8
@@ -405,10 +406,24 @@ Friend Module m_IFileDialog
     Public Const FOS_DEFAULTNOMINIMODE As UInt32 = &H20000000
     Public Const FOS_FORCEPREVIEWPANEON As UInt32 = &H40000000
     Public Const FOS_SUPPORTSTREAMABLEITEMS As Int32 = &H80000000
+    End Class
 
     ''' <summary>
     ''' Pass this to GetDisplayName to get the item's full path.
     ''' </summary>
+    Friend NotInheritable Class SIGDN
     Public Const SIGDN_FILESYSPATH As UInt32 = &H80058000UI
+    End Class
+
+    ''' <summary>
+    ''' The shell's common item dialog objects, created through their class IDs.
+    ''' </summary>
+    <ComImport(), Guid("DC1C5A9C-E88A-4DDE-A5A1-60F82A20AEF7")>
+    Friend Class FileOpenDialogRCW
+    End Class
+
+    <ComImport(), Guid("C0B4E2F3-BA21-4773-8DBA-335EC946EB8B")>
+    Friend Class FileSaveDialogRCW
+    End Class
 
 End Module

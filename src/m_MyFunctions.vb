@@ -84,6 +84,16 @@ Module m_MyFunctions
 	End Function
 
 	'-------------------------------------------------------------------------------------------------
+	' Global Function: InCorrectDir
+	' Parameters: strPath - folder path
+	' Description: The folder path without trailing backslashes; a drive root keeps its own ("C:\")
+	'-------------------------------------------------------------------------------------------------
+	Function InCorrectDir(ByVal strPath As String) As String
+		InCorrectDir = strPath.TrimEnd("\"c)
+		If Len(InCorrectDir) = 2 And Right(InCorrectDir, 1) = ":" Then InCorrectDir = InCorrectDir & "\"
+	End Function
+
+	'-------------------------------------------------------------------------------------------------
 	' Global Function: IsItNumber
 	' Parameters: strString - input string
 	' Result: True - is number, False - is no number

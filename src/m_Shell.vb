@@ -511,4 +511,58 @@ Module m_Shell
 
     End Function
 
+    ''' <summary>
+    ''' Pack 1 is the 32-bit layout of SHFILEOPSTRUCTW. pFrom and pTo are lists that end in two
+    ''' nulls.
+    ''' </summary>
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode, Pack:=1)>
+    Public Structure SHFILEOPSTRUCT
+        Public hwnd As IntPtr
+        Public wFunc As Integer
+        Public pFrom As String
+        Public pTo As String
+        Public fFlags As Short
+        Public fAnyOperationsAborted As Boolean
+        Public hNameMappings As IntPtr
+        Public lpszProgressTitle As String
+    End Structure
+
+    Public Const FO_COPY As Integer = &H2
+    Public Const FOF_SILENT As Short = &H4
+    Public Const FOF_RENAMEONCOLLISION As Short = &H8
+    Public Const FOF_NOCONFIRMATION As Short = &H10
+    Public Const FOF_ALLOWUNDO As Short = &H40
+    Public Const FOF_NOCONFIRMMKDIR As Short = &H200
+    Public Const FOF_NOERRORUI As Short = &H400
+
+    Declare Unicode Function SHFileOperation Lib "shell32.dll" Alias "SHFileOperationW" (ByRef lpFileOp As SHFILEOPSTRUCT) As Integer
+
+    ''' <summary>
+    ''' Copies a file or a whole folder into the folder strTo, each flag turning on the FOF_ flag
+    ''' of its name. Returns True when SHFileOperation reports success.
+    ''' </summary>
+    Function ShellCopyFileFolder(ByVal strFrom As String, ByVal strTo As String,
+                                 ByVal bRenameOnCollision As Boolean, ByVal bAllowUndo As Boolean,
+                                 ByVal bNoConfirmation As Boolean, ByVal bSilent As Boolean,
+                                 ByVal bNoErrorUI As Boolean, ByVal bNoConfirmMkDir As Boolean) As Boolean
+        Dim op As New SHFILEOPSTRUCT
+        op.wFunc = FO_COPY
+        op.pFrom = strFrom & vbNullChar & vbNullChar
+        op.pTo = strTo & vbNullChar & vbNullChar
+        If bRenameOnCollision Then op.fFlags = op.fFlags Or FOF_RENAMEONCOLLISION
+        If bAllowUndo Then op.fFlags = op.fFlags Or FOF_ALLOWUNDO
+        If bNoConfirmation Then op.fFlags = op.fFlags Or FOF_NOCONFIRMATION
+        If bSilent Then op.fFlags = op.fFlags Or FOF_SILENT
+        If bNoErrorUI Then op.fFlags = op.fFlags Or FOF_NOERRORUI
+        If bNoConfirmMkDir Then op.fFlags = op.fFlags Or FOF_NOCONFIRMMKDIR
+        Return SHFileOperation(op) = 0
+    End Function
+
+    ''' <summary>
+    ''' Opens an Explorer window on the folder.
+    ''' </summary>
+    Sub ShellExplorerFolder(ByVal strPath As String)
+        ShellExecute_Net("explorer.exe", Nothing, """" & strPath & """")
+    End Sub
+
 End Module

@@ -267,5 +267,12 @@ Module m_Window
     Public Declare Function ChangeWindowMessageFilter Lib "user32" (ByVal message As Integer, ByVal dwFlag As Integer) As Boolean
 
     Public Delegate Function EnumWindowsProc(ByVal hWnd As IntPtr, ByVal lParam As Integer) As Boolean
+    Public Declare Unicode Function CreateWindowEx Lib "user32" Alias "CreateWindowExW" (ByVal dwExStyle As Integer, ByVal lpClassName As String, ByVal lpWindowName As String, ByVal dwStyle As Integer, ByVal x As Integer, ByVal y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hWndParent As IntPtr, ByVal hMenu As IntPtr, ByVal hInstance As IntPtr, ByVal lpParam As IntPtr) As IntPtr
+    ''' <summary>
+    ''' Creates a BUTTON child of hwndParent with the given style and text, and returns its handle.
+    ''' </summary>
+    Public Function CreateTheButton(ByVal hwndParent As IntPtr, ByVal x As Integer, ByVal y As Integer, ByVal cx As Integer, ByVal cy As Integer, ByVal style As Integer, ByVal text As String) As IntPtr
+        Return CreateWindowEx(0, "BUTTON", text, style, x, y, cx, cy, hwndParent, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero)
+    End Function
 
 End Module
