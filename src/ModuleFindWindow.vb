@@ -8,7 +8,7 @@ Module ModuleFindWindow
     Public Const WINDOWTITLE_BACKUP_RESTORE_WIZARD_CHILD As String = WINDOWTITLE_BACKUP_RESTORE_WIZARD & " mnbvcxz"
 
     Const WINDOWTITLE_SETUP As String = "Fax Voip T.38 Modem Control Panel"
-    Const WINDOWTITLE_SETUP_CHILD As String = WINDOWTITLE_SETUP & " zxcvbnm"
+    Public Const WINDOWTITLE_SETUP_CHILD As String = WINDOWTITLE_SETUP & " zxcvbnm"
 
 
     ''' <summary>
