@@ -129,12 +129,19 @@ Module Driver
     ''' wizard.
     ''' </summary>
     Public Function MessageBoxWindow() As IntPtr
+        Return TopWindowWith(&HFFFF)
+    End Function
+
+    ''' <summary>
+    ''' A visible top-level window of this process, not the wizard, that has a child with this id.
+    ''' </summary>
+    Public Function TopWindowWith(ByVal id As Integer) As IntPtr
         Dim found As IntPtr = IntPtr.Zero
         Dim pid As Integer = Environment.ProcessId
         EnumWindows(Function(h As IntPtr, l As Integer)
                         Dim owner As Integer
                         GetWindowThreadProcessId(h, owner)
-                        If owner = pid AndAlso h <> Sheet AndAlso IsWindowVisible(h) AndAlso GetDlgItem(h, &HFFFF) <> IntPtr.Zero Then
+                        If owner = pid AndAlso h <> Sheet AndAlso IsWindowVisible(h) AndAlso GetDlgItem(h, id) <> IntPtr.Zero Then
                             found = h
                             Return False
                         End If
