@@ -38,6 +38,12 @@ Module ModuleConvert_8_3_1
     ''' bDeleteSource.
     ''' </summary>
     Public Sub ConvertSettingsIni_8_3_1_To_9_1_1(ByVal strSource As String, ByVal strDestination As String, ByVal bKeepDestination As Boolean, ByVal bDeleteSource As Boolean)
+        If bKeepDestination AndAlso IsOldIni_8_3_1(strDestination) Then
+            ' A kept ANSI destination would stay ANSI: its own keys are converted first.
+            Dim strOld As String = IO.Path.GetTempFileName()
+            IO.File.Move(strDestination, strOld, True)
+            ConvertSettingsIni_8_3_1_To_9_1_1(strOld, strDestination, False, True)
+        End If
         If Not bKeepDestination OrElse Not IO.File.Exists(strDestination) Then
             ' An empty file holding only the byte-order mark makes the profile calls write UTF-16.
             IO.File.WriteAllBytes(strDestination, New Byte() {&HFF, &HFE})
