@@ -307,12 +307,12 @@ Module ModuleWizard
                     Case PSN_SETACTIVE
                         SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, PSWIZB_BACK Or PSWIZB_NEXT)
                     Case PSN_WIZNEXT
-                        ' Next jumps by template ID: 103 for backup and 106 for restore. Returning
-                        ' True makes the sheet honour DWL_MSGRESULT.
+                        ' Next jumps by template ID: 203 (103 before Vista) for backup and 206 (106)
+                        ' for restore. Returning True makes the sheet honour DWL_MSGRESULT.
                         If (SendMessage(GetDlgItem(hwndDlg, 1005), BM_GETCHECK, 0, IntPtr.Zero) And BST_CHECKED) <> 0 Then
-                            SetWindowLong(hwndDlg, DWL_MSGRESULT, 103)
+                            SetWindowLong(hwndDlg, DWL_MSGRESULT, IIf(sys_WinVista = True, 203, 103))
                         Else
-                            SetWindowLong(hwndDlg, DWL_MSGRESULT, 106)
+                            SetWindowLong(hwndDlg, DWL_MSGRESULT, IIf(sys_WinVista = True, 206, 106))
                         End If
                         bResult = True
                 End Select
@@ -740,10 +740,10 @@ Module ModuleWizard
                 Select Case hdr.code
                     Case PSN_SETACTIVE
                         SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, PSWIZB_BACK Or PSWIZB_NEXT)
-                    ' Back jumps to template 102 instead of the previous page in sheet order. True
-                    ' makes the sheet use that ID.
+                    ' Back jumps to template 202 (102 before Vista) instead of the previous page in
+                    ' sheet order. True makes the sheet use that ID.
                     Case PSN_WIZBACK
-                        SetWindowLong(hwndDlg, DWL_MSGRESULT, 102)
+                        SetWindowLong(hwndDlg, DWL_MSGRESULT, IIf(sys_WinVista = True, 202, 102))
                         bResult = True
                     Case PSN_WIZNEXT
                         intResultEdit = SendMessage(GetDlgItem(hwndDlg, 1041), 14, 0, IntPtr.Zero)

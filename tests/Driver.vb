@@ -162,6 +162,18 @@ Module Driver
         Return text
     End Function
 
+    ''' <summary>
+    ''' Answers the folder dialog the page opened: types a name into its file name edit and
+    ''' presses OK.
+    ''' </summary>
+    Public Sub AnswerFolderDialog(ByVal typed As String)
+        WaitFor(Function() TopWindowWith(1152) <> IntPtr.Zero, "the folder dialog")
+        Dim dialog As IntPtr = TopWindowWith(1152)
+        SendMessage_String(GetDlgItem(dialog, 1152), WM_SETTEXT, 0, typed)
+        PostMessage(dialog, WM_COMMAND, 1, IntPtr.Zero)
+        WaitFor(Function() Not IsWindow(dialog), "the folder dialog to close")
+    End Sub
+
     Public Sub CloseMessageBoxes()
         Dim box As IntPtr = MessageBoxWindow()
         While box <> IntPtr.Zero
