@@ -94,7 +94,8 @@ Module ModuleConvert_8_3_1
             If key Is Nothing Then Exit Sub
             For Each strName As String In key.GetValueNames()
                 Dim dwValue As UInteger
-                If key.GetValueKind(strName) = RegistryValueKind.String AndAlso IsItNumber(CStr(key.GetValue(strName))) AndAlso UInteger.TryParse(CStr(key.GetValue(strName)), dwValue) Then
+                Dim strValue As String = CStr(key.GetValue(strName))
+                If key.GetValueKind(strName) = RegistryValueKind.String AndAlso IsItNumber(strValue) AndAlso UInteger.TryParse(strValue, dwValue) Then
                     key.SetValue(strName, BitConverter.ToInt32(BitConverter.GetBytes(dwValue), 0), RegistryValueKind.DWord)
                 End If
             Next

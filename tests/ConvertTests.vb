@@ -7,19 +7,13 @@ Imports Microsoft.Win32
 ''' </summary>
 Module ConvertTests
 
-    Private Function NewFolder() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "BelraTixConvert" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        Return folder
-    End Function
-
     Private Sub WriteAnsi(ByVal file As String, ByVal text As String)
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
         IO.File.WriteAllBytes(file, Encoding.GetEncoding(1252).GetBytes(text))
     End Sub
 
     Public Sub DetectsAnsiIniAndLanguageFiles()
-        Dim folder As String = NewFolder()
+        Dim folder As String = NewFolder("BelraTix convert")
         Try
             WriteAnsi(Path.Combine(folder, "old.ini"), "[General]" & vbCrLf & "Name=Café" & vbCrLf)
             File.WriteAllText(Path.Combine(folder, "new.ini"), "[General]" & vbCrLf & "Name=Café" & vbCrLf, Encoding.Unicode)
@@ -41,7 +35,7 @@ Module ConvertTests
     End Sub
 
     Public Sub ConvertsAnsiSettingsToUtf16ReplacingOrKeepingDestination()
-        Dim folder As String = NewFolder()
+        Dim folder As String = NewFolder("BelraTix convert")
         Dim src As String = Path.Combine(folder, "src.ini"), dst As String = Path.Combine(folder, "dst.ini")
         Try
             WriteAnsi(src, "[General]" & vbCrLf & "Name=Café" & vbCrLf & "Port=3" & vbCrLf & "[Options]" & vbCrLf & "Text=déjà vu" & vbCrLf)

@@ -10,7 +10,7 @@ Module DialogTests
     Private Declare Function EnumChildWindows Lib "user32" (ByVal hwnd As IntPtr, ByVal lpEnumFunc As EnumWindowsProc, ByVal lParam As Integer) As Boolean
 
     Public Sub SelectFolderOpensOnInitialFolderReturnsChosenFolderCancelKeepsIt()
-        Dim start As String = NewFolder()
+        Dim start As String = NewFolderWithPicked()
         Dim d As New ISelectFolderDialog With {.InitialFolder = start, .Title = "Pick a folder"}
         ' A name typed without a path is taken from the folder the dialog shows.
         Same(DialogResult.OK, Answer(Function() d.ShowDialog(New NativeWindow), "Pick a folder", "Picked", IDOK), "OK")
@@ -20,14 +20,14 @@ Module DialogTests
     End Sub
 
     Public Sub BrowseForFolderOpensOnStartFolderWithTitleCancelGivesEmpty()
-        Dim start As String = NewFolder()
+        Dim start As String = NewFolderWithPicked()
         Dim title As Action(Of IntPtr) = Sub(dialog) Same("Choose a folder", WindowText(GetDlgItem(dialog, ID_BROWSETITLE)), "title")
         Same(start, Answer(Function() GetBrowseForFolder(IntPtr.Zero, start, "Choose a folder"), "Browse for Folder", Nothing, IDOK, title), "OK")
         Same("", Answer(Function() GetBrowseForFolder(IntPtr.Zero, start, "Choose a folder"), "Browse for Folder", Nothing, IDCANCEL, title), "Cancel")
     End Sub
 
     Public Sub VistaSaveFileAppliesSettingsShowsCustomControlAndRaisesFileOk()
-        Dim start As String = NewFolder()
+        Dim start As String = NewFolderWithPicked()
         Dim d As IVistaSaveFileDialog = Nothing, fileOk As Boolean = False
         Dim shown As Action(Of IntPtr) = Sub(dialog)
                                              Same("notes", WindowText(GetDlgItem(dialog, ID_FILENAME)), "file name")
@@ -55,9 +55,8 @@ Module DialogTests
     ''' <summary>
     ''' A new empty folder with an empty subfolder Picked.
     ''' </summary>
-    Private Function NewFolder() As String
-        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "BelraTix dialogs")
-        If IO.Directory.Exists(path) Then IO.Directory.Delete(path, True)
+    Private Function NewFolderWithPicked() As String
+        Dim path As String = NewFolder("BelraTix dialogs")
         IO.Directory.CreateDirectory(path & "\Picked")
         Return path
     End Function

@@ -75,6 +75,27 @@ Module Driver
         WizardThread = Nothing
     End Sub
 
+    ''' <summary>
+    ''' A new empty folder under the temp folder.
+    ''' </summary>
+    Public Function NewFolder(ByVal name As String) As String
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), name)
+        If IO.Directory.Exists(path) Then IO.Directory.Delete(path, True)
+        IO.Directory.CreateDirectory(path)
+        Return path
+    End Function
+
+    ''' <summary>
+    ''' Starts the wizard with the product installed and goes to the page with control id.
+    ''' </summary>
+    Public Sub StartAndGoTo(ByVal ParamArray steps() As Integer)
+        Product.Install()
+        StartWizard()
+        For Each id As Integer In steps
+            PressAndWaitFor(BTN_NEXT, id)
+        Next
+    End Sub
+
     Public Function Page() As IntPtr
         Return New IntPtr(SendMessage(Sheet, PSM_GETCURRENTPAGEHWND, 0, IntPtr.Zero))
     End Function
