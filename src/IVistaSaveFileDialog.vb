@@ -27,8 +27,8 @@ Public Class IVistaSaveFileDialog
     End Sub
 
     ''' <summary>
-    ''' hwnd is IntPtr.Zero until the first folder-changing notification. The dialog window handle
-    ''' is fetched once at that point and kept.
+    ''' hwnd is IntPtr.Zero until the first folder-changing notification. Each ShowDialog fetches
+    ''' the handle of its own dialog window at that point and keeps it.
     ''' </summary>
     Public Sub DoOnFolderChanging()
         Dim ow As IOleWindow
@@ -451,6 +451,8 @@ Public Class IVistaSaveFileDialog
             End If
             ' Set event handler
             Dim cookie As UInteger
+            ' Each Show makes a new dialog window, so its handle is fetched again.
+            m_InitDone = False
             ' The sink passes dialog notifications to the Do... methods and on to this object's
             ' events while it is advised. The cookie is needed to unadvise on each exit path.
             pfd.Advise(New IVistaFileDialogEvents(Me), cookie)

@@ -109,6 +109,7 @@ Friend Module ModuleAppSettings
                 End If
             End If
         Loop While ret = ERROR_SUCCESS
+        RegCloseKey(hKey)
         If keyName <> "" Then
             Return GetRegValue(New IntPtr(HKEY_LOCAL_MACHINE), "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & keyName, "InstallLocation", "", False, True)
         End If

@@ -1304,12 +1304,22 @@ Module ModuleWizard
 
         strPath = IO.Path.Combine(params.m_backup.m_location, params.m_backup.m_folder)
 
-        ' A failure to create the folder is ignored. Each write below then fails or is skipped on
-        ' its own, also without an error, and the wizard still reaches the completion page.
+        ' A folder that cannot be created, for an invalid name or missing rights, stops the backup
+        ' with its error. The page gets its inputs and buttons back, so another place or name can
+        ' be chosen, and the wizard stays on it.
         If Not (IO.Directory.Exists(strPath)) Then
             Try
                 IO.Directory.CreateDirectory(strPath)
-            Catch
+            Catch ex As Exception
+                MsgBox(ex.Message, MsgBoxStyle.Exclamation, strL_Page_BackupPathAndName_Msg_Caption_InvalidFolder)
+                If hwndDlg <> IntPtr.Zero Then
+                    For intIndex = 1022 To 1026
+                        EnableWindow(GetDlgItem(hwndDlg, intIndex), True)
+                    Next
+                    SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, PSWIZB_BACK Or PSWIZB_NEXT)
+                    If sys_WinVista = True Then SendMessage(GetParent(hwndDlg), PSM_SHOWWIZBUTTONS, 16, 16) Else EnableWindow(GetDlgItem(GetParent(hwndDlg), IDCANCEL), True)
+                End If
+                Exit Sub
             End Try
         End If
 
@@ -1623,11 +1633,11 @@ Module ModuleWizard
                     End If
                     ShellCopyFileFolder(IO.Path.Combine(params.m_restore.m_folder, "Language"), path_AppData, False, False, True, True, True, True)
                 End If
+            End If
 
-                If hWnd_Progress <> IntPtr.Zero Then
-                    intTemp = SendMessage(hWnd_Progress, PBM_GETPOS, 0, IntPtr.Zero) + 1
-                    SendMessage(hWnd_Progress, PBM_SETPOS, intTemp, IntPtr.Zero)
-                End If
+            If hWnd_Progress <> IntPtr.Zero Then
+                intTemp = SendMessage(hWnd_Progress, PBM_GETPOS, 0, IntPtr.Zero) + 1
+                SendMessage(hWnd_Progress, PBM_SETPOS, intTemp, IntPtr.Zero)
             End If
 
         End If

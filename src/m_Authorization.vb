@@ -893,10 +893,11 @@ Module m_Authorization
 
     Public Function GetRegistryEntryOwnerNet(Key As Microsoft.Win32.RegistryKey, SubKey As String, ByRef OwnerName As String) As Boolean
         Try
-            Dim subkeyStream As Microsoft.Win32.RegistryKey = Key.OpenSubKey(SubKey, RegistryKeyPermissionCheck.ReadSubTree, RegistryRights.ReadPermissions)
-            ' Get a RegistrySecurity object that represents all of the access control entries.
-            OwnerName = subkeyStream.GetAccessControl().GetOwner(GetType(NTAccount)).Value
-            Return True
+            Using subkeyStream As Microsoft.Win32.RegistryKey = Key.OpenSubKey(SubKey, RegistryKeyPermissionCheck.ReadSubTree, RegistryRights.ReadPermissions)
+                ' Get a RegistrySecurity object that represents all of the access control entries.
+                OwnerName = subkeyStream.GetAccessControl().GetOwner(GetType(NTAccount)).Value
+                Return True
+            End Using
         Catch
             Return False
         End Try
@@ -918,12 +919,13 @@ Module m_Authorization
             res = SetPrivilege(hToken, SE_RESTORE_NAME, True)
             If (res = 0) Then
                 Try
-                    Dim subkeyStream As Microsoft.Win32.RegistryKey = Key.OpenSubKey(SubKey, RegistryKeyPermissionCheck.ReadWriteSubTree, RegistryRights.TakeOwnership)
-                    Dim AccessControlList As RegistrySecurity
-                    AccessControlList = subkeyStream.GetAccessControl()
-                    AccessControlList.SetOwner(New NTAccount(OwnerName))
-                    subkeyStream.SetAccessControl(AccessControlList)
-                    success_result = True
+                    Using subkeyStream As Microsoft.Win32.RegistryKey = Key.OpenSubKey(SubKey, RegistryKeyPermissionCheck.ReadWriteSubTree, RegistryRights.TakeOwnership)
+                        Dim AccessControlList As RegistrySecurity
+                        AccessControlList = subkeyStream.GetAccessControl()
+                        AccessControlList.SetOwner(New NTAccount(OwnerName))
+                        subkeyStream.SetAccessControl(AccessControlList)
+                        success_result = True
+                    End Using
                 Catch
                     success_result = False
                 End Try
@@ -950,19 +952,20 @@ Module m_Authorization
     Public Function RegistryEntry_QuerySetValueAdminsNet(Key As Microsoft.Win32.RegistryKey, SubKey As String, ByRef AllowSetValue As Boolean) As Boolean
         Try
             Dim adminSID As New SecurityIdentifier(WellKnownSidType.BuiltinAdministratorsSid, Nothing)
-            Dim subkeyStream As Microsoft.Win32.RegistryKey = Key.OpenSubKey(SubKey, RegistryKeyPermissionCheck.ReadSubTree, RegistryRights.ReadPermissions)
-            ' Get a RegistrySecurity object that represents all of the access control entries.
-            Dim AccessControlList As RegistrySecurity = subkeyStream.GetAccessControl()
-            ' Get a collection of the access rules currently applied to the subkey.
-            Dim AccessRuleList As AuthorizationRuleCollection = AccessControlList.GetAccessRules(True, True, GetType(SecurityIdentifier))
-            For Each AppAccessRule As RegistryAccessRule In AccessRuleList
-                If AppAccessRule.IdentityReference.Equals(adminSID) Then
+            Using subkeyStream As Microsoft.Win32.RegistryKey = Key.OpenSubKey(SubKey, RegistryKeyPermissionCheck.ReadSubTree, RegistryRights.ReadPermissions)
+                ' Get a RegistrySecurity object that represents all of the access control entries.
+                Dim AccessControlList As RegistrySecurity = subkeyStream.GetAccessControl()
+                ' Get a collection of the access rules currently applied to the subkey.
+                Dim AccessRuleList As AuthorizationRuleCollection = AccessControlList.GetAccessRules(True, True, GetType(SecurityIdentifier))
+                For Each AppAccessRule As RegistryAccessRule In AccessRuleList
+                    If AppAccessRule.IdentityReference.Equals(adminSID) Then
 
-                    AllowSetValue = (AppAccessRule.RegistryRights Or RegistryRights.SetValue) = AppAccessRule.RegistryRights
+                        AllowSetValue = (AppAccessRule.RegistryRights Or RegistryRights.SetValue) = AppAccessRule.RegistryRights
 
-                    Return True
-                End If
-            Next
+                        Return True
+                    End If
+                Next
+            End Using
         Catch
         End Try
 
@@ -974,21 +977,22 @@ Module m_Authorization
             'Change For Registry Key Auto-Update process:
             '1. Administrators group (S-1-5-32-544) (BuiltinAdministratorsSid = 26)
             Dim adminSID As New SecurityIdentifier(WellKnownSidType.BuiltinAdministratorsSid, Nothing)
-            Dim subkeyStream As Microsoft.Win32.RegistryKey = Key.OpenSubKey(SubKey, RegistryKeyPermissionCheck.ReadWriteSubTree, RegistryRights.ChangePermissions)
-            Dim AccessControlList As RegistrySecurity = subkeyStream.GetAccessControl()
-            If AllowSetValue Then
-                AccessControlList.AddAccessRule(New RegistryAccessRule(adminSID, _
-                        RegistryRights.SetValue, _
-                        InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, _
-                        PropagationFlags.None, AccessControlType.Allow))
-            Else
-                AccessControlList.RemoveAccessRule(New RegistryAccessRule(adminSID, _
-                        RegistryRights.SetValue, _
-                        InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, _
-                        PropagationFlags.None, AccessControlType.Allow))
-            End If
-            subkeyStream.SetAccessControl(AccessControlList)
-            Return True
+            Using subkeyStream As Microsoft.Win32.RegistryKey = Key.OpenSubKey(SubKey, RegistryKeyPermissionCheck.ReadWriteSubTree, RegistryRights.ChangePermissions)
+                Dim AccessControlList As RegistrySecurity = subkeyStream.GetAccessControl()
+                If AllowSetValue Then
+                    AccessControlList.AddAccessRule(New RegistryAccessRule(adminSID, _
+                            RegistryRights.SetValue, _
+                            InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, _
+                            PropagationFlags.None, AccessControlType.Allow))
+                Else
+                    AccessControlList.RemoveAccessRule(New RegistryAccessRule(adminSID, _
+                            RegistryRights.SetValue, _
+                            InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, _
+                            PropagationFlags.None, AccessControlType.Allow))
+                End If
+                subkeyStream.SetAccessControl(AccessControlList)
+                Return True
+            End Using
         Catch
         End Try
         Return False

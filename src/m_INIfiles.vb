@@ -89,8 +89,9 @@ Module m_INIfiles
         Loop While Length >= (i - 2)
 
         ' The leading null gives the first name a null on both sides. Searching for null+name+null
-        ' matches whole names only, so "Port" is not found inside "Port2".
-        IniKeyExists = (InStr(vbNullChar & Sp, (vbNullChar & lpKeyName & vbNullChar)) > 0)
+        ' matches whole names only, so "Port" is not found inside "Port2". Case is ignored, as the
+        ' profile calls ignore it.
+        IniKeyExists = (InStr(1, vbNullChar & Sp, (vbNullChar & lpKeyName & vbNullChar), CompareMethod.Text) > 0)
     End Function
 
     '------------------------------------------------------------
@@ -109,7 +110,7 @@ Module m_INIfiles
         Loop While Length >= (i - 2)
 
         ' Whole-name match, the same way as in IniKeyExists.
-        IniSectionExists = (InStr(vbNullChar & Sp, (vbNullChar & lpSection & vbNullChar)) > 0)
+        IniSectionExists = (InStr(1, vbNullChar & Sp, (vbNullChar & lpSection & vbNullChar), CompareMethod.Text) > 0)
     End Function
 
 End Module

@@ -31,7 +31,7 @@ Module m_ProgressBar
 		Dim lRange As Integer
 		' PBM_SETRANGE packs min into the low word and max into the high word, each cut to 16
 		' bits. Min 0 and max 300 give &H012C0000.
-		lRange = CInt((lMin And &HFFFF&) Or ((lMax And &HFFFF&) * &H10000&))
+		lRange = (lMin And &HFFFF) Or ((lMax And &HFFFF) << 16)
 		' A zero handle sends nothing.
 		If hwndProrress <> System.IntPtr.Zero Then
 			Call SendMessage(hwndProrress, PBM_SETRANGE, 0, CType(lRange, System.IntPtr))

@@ -74,7 +74,7 @@ Friend Module m_PropertySheet
     ''' <summary>
     ''' PSWIZB_CANCEL and PSM_ENABLEWIZBUTTONS need Windows Vista or later.
     ''' </summary>
-    Public Const PSM_ENABLEWIZBUTTONS As Integer = WM_USER + 131   'PSM_ENABLEWIZBUTTONS - only in PSN_WIZbutton
+    Public Const PSM_ENABLEWIZBUTTONS As Integer = WM_USER + 139   'PSM_ENABLEWIZBUTTONS - only in PSN_WIZbutton
     Public Const PSM_SHOWWIZBUTTONS As Integer = WM_USER + 138
 
     '

@@ -456,9 +456,9 @@ ErrHandler:    'Gets executed ONLY when an error occurs.
             ' bytes is returned as an Integer.
             dwRet = RegQueryValueExBin(hKeyR, strValue, 0, 4, Value, 4)
             If dwRet = ERROR_SUCCESS Then
-                dwRet = RegCloseKey(hKeyR)
                 GetDword = Value
             End If
+            dwRet = RegCloseKey(hKeyR)
         End If
 
     End Function
@@ -811,14 +811,11 @@ ErrHandler:
                     Else
                         lRetVal = RegCreateKeyEx(hKey, lpszSubKey, 0, "", REG_OPTION_BACKUP_RESTORE, KEY_ALL_ACCESS, tSA, hRestore, lpdwDisposition)
                     End If
-                    If lRetVal <> ERROR_SUCCESS Then
-                        Return bRetVal
-                    End If
-
                     ' REG_FORCE_RESTORE lets the restore go ahead even while other handles to
                     ' subkeys are open. Existing values and subkeys of the key are replaced by the
-                    ' file's contents.
-                    lRetVal = m_Reestr.RegRestoreKey(hRestore, lpFile, REG_FORCE_RESTORE)
+                    ' file's contents. A key that cannot be opened is not restored, and the
+                    ' privileges are still turned off below.
+                    If lRetVal = ERROR_SUCCESS Then lRetVal = m_Reestr.RegRestoreKey(hRestore, lpFile, REG_FORCE_RESTORE)
                     If lRetVal = ERROR_SUCCESS Then
                         bRetVal = True
                     End If
@@ -1193,7 +1190,9 @@ ErrHandler:
     ''' existing.
     ''' </summary>
     Public Function RegKeyExists_Net(ByVal Key As RegistryKey, ByVal SubKey As String) As Boolean
-        Return Key.OpenSubKey(SubKey) IsNot Nothing
+        Using RegKey As RegistryKey = Key.OpenSubKey(SubKey)
+            Return RegKey IsNot Nothing
+        End Using
     End Function
     ''' <summary>
     ''' keyName must be a full path starting with a root name such as "HKEY_CURRENT_USER\". A
@@ -1227,20 +1226,21 @@ ErrHandler:
     End Function
     Public Function RegGetDword_Net(ByVal Key As RegistryKey, ByVal SubKey As String, ByVal valueName As String, Optional ByVal defaultValue As Integer = 0) As Integer
         Try
-            Dim RegKey As RegistryKey = Key.OpenSubKey(SubKey)
-            If RegKey Is Nothing Then
+            Using RegKey As RegistryKey = Key.OpenSubKey(SubKey)
+                If RegKey Is Nothing Then
+                    Return defaultValue
+                End If
+                Dim obj As Object = RegKey.GetValue(valueName)
+                If obj Is Nothing Then
+                    Return defaultValue
+                End If
+                ' Only DWord data is returned; other kinds yield defaultValue even when the value
+                ' exists.
+                If RegKey.GetValueKind(valueName) = RegistryValueKind.DWord Then
+                    Return CInt(obj)
+                End If
                 Return defaultValue
-            End If
-            Dim obj As Object = RegKey.GetValue(valueName)
-            If obj Is Nothing Then
-                Return defaultValue
-            End If
-            ' Only DWord data is returned; other kinds yield defaultValue even when the value
-            ' exists.
-            If RegKey.GetValueKind(valueName) = RegistryValueKind.DWord Then
-                Return CInt(obj)
-            End If
-            Return defaultValue
+            End Using
         Catch
             Return defaultValue
         End Try
@@ -1248,74 +1248,80 @@ ErrHandler:
     Public Function RegSetDword_Net(ByVal Key As RegistryKey, ByVal SubKey As String, ByVal valueName As String, ByVal value As Integer) As Boolean
         Try
             ' CreateSubKey opens the key writable, creating it when absent.
-            Dim RegKey As RegistryKey = Key.CreateSubKey(SubKey)
-            RegKey.SetValue(valueName, value, RegistryValueKind.DWord)
-            Return True
+            Using RegKey As RegistryKey = Key.CreateSubKey(SubKey)
+                RegKey.SetValue(valueName, value, RegistryValueKind.DWord)
+                Return True
+            End Using
         Catch
             Return False
         End Try
     End Function
     Public Function RegGetBinary_Net(ByVal Key As RegistryKey, ByVal SubKey As String, ByVal valueName As String, Optional ByVal defaultValue As Byte() = Nothing) As Byte()
         Try
-            Dim RegKey As RegistryKey = Key.OpenSubKey(SubKey)
-            If RegKey Is Nothing Then
+            Using RegKey As RegistryKey = Key.OpenSubKey(SubKey)
+                If RegKey Is Nothing Then
+                    Return defaultValue
+                End If
+                Dim obj As Object = RegKey.GetValue(valueName)
+                If obj Is Nothing Then
+                    Return defaultValue
+                End If
+                If RegKey.GetValueKind(valueName) = RegistryValueKind.Binary Then
+                    Return DirectCast(obj, Byte())
+                End If
                 Return defaultValue
-            End If
-            Dim obj As Object = RegKey.GetValue(valueName)
-            If obj Is Nothing Then
-                Return defaultValue
-            End If
-            If RegKey.GetValueKind(valueName) = RegistryValueKind.Binary Then
-                Return DirectCast(obj, Byte())
-            End If
-            Return defaultValue
+            End Using
         Catch
             Return defaultValue
         End Try
     End Function
     Public Function RegSetBinary_Net(ByVal Key As RegistryKey, ByVal SubKey As String, ByVal valueName As String, ByVal value As Byte()) As Boolean
         Try
-            Dim RegKey As RegistryKey = Key.CreateSubKey(SubKey)
-            RegKey.SetValue(valueName, value, RegistryValueKind.Binary)
-            Return True
+            Using RegKey As RegistryKey = Key.CreateSubKey(SubKey)
+                RegKey.SetValue(valueName, value, RegistryValueKind.Binary)
+                Return True
+            End Using
         Catch
             Return False
         End Try
     End Function
     Public Function RegGetValue_Net(ByVal Key As RegistryKey, ByVal SubKey As String, ByVal valueName As String, Optional ByVal defaultValue As String = Nothing) As String
         Try
-            Dim RegKey As RegistryKey = Key.OpenSubKey(SubKey)
-            If RegKey Is Nothing Then
+            Using RegKey As RegistryKey = Key.OpenSubKey(SubKey)
+                If RegKey Is Nothing Then
+                    Return defaultValue
+                End If
+                Dim obj As Object = RegKey.GetValue(valueName)
+                If obj Is Nothing Then
+                    Return defaultValue
+                End If
+                ' ExpandString data comes back already expanded, since GetValue without options
+                ' expands environment variables.
+                If RegKey.GetValueKind(valueName) = RegistryValueKind.String Or RegKey.GetValueKind(valueName) = RegistryValueKind.ExpandString Then
+                    Return CStr(obj)
+                End If
                 Return defaultValue
-            End If
-            Dim obj As Object = RegKey.GetValue(valueName)
-            If obj Is Nothing Then
-                Return defaultValue
-            End If
-            ' ExpandString data comes back already expanded, since GetValue without options
-            ' expands environment variables.
-            If RegKey.GetValueKind(valueName) = RegistryValueKind.String Or RegKey.GetValueKind(valueName) = RegistryValueKind.ExpandString Then
-                Return CStr(obj)
-            End If
-            Return defaultValue
+            End Using
         Catch
             Return defaultValue
         End Try
     End Function
     Public Function RegSetValue_Net(ByVal Key As RegistryKey, ByVal SubKey As String, ByVal valueName As String, ByVal value As String) As Boolean
         Try
-            Dim RegKey As RegistryKey = Key.CreateSubKey(SubKey)
-            RegKey.SetValue(valueName, value, RegistryValueKind.String)
-            Return True
+            Using RegKey As RegistryKey = Key.CreateSubKey(SubKey)
+                RegKey.SetValue(valueName, value, RegistryValueKind.String)
+                Return True
+            End Using
         Catch
             Return False
         End Try
     End Function
     Public Function RegSetValueExpandSZ_Net(ByVal Key As RegistryKey, ByVal SubKey As String, ByVal valueName As String, ByVal value As String) As Boolean
         Try
-            Dim RegKey As RegistryKey = Key.CreateSubKey(SubKey)
-            RegKey.SetValue(valueName, value, RegistryValueKind.ExpandString)
-            Return True
+            Using RegKey As RegistryKey = Key.CreateSubKey(SubKey)
+                RegKey.SetValue(valueName, value, RegistryValueKind.ExpandString)
+                Return True
+            End Using
         Catch
             Return False
         End Try

@@ -5,7 +5,8 @@ Module m_Shell
 
     ''' <summary>
     ''' ExecuteProcess uses res_CANCEL when the process never started, including a declined
-    ''' elevation prompt. It uses res_FAILED when the process ran and exited non-zero.
+    ''' elevation prompt. It uses res_FAILED when the process ran and exited non-zero, and res_OK
+    ''' also when the shell handed the file to a program already running.
     ''' </summary>
     Enum ExecuteStatus
         res_OK = 0
@@ -128,7 +129,8 @@ Module m_Shell
 
     ''' <summary>
     ''' With useDoEvent the UI keeps processing messages while waiting, at the cost of a busy loop.
-    ''' Returns True only when the process exits with code 0, and False when it cannot be started.
+    ''' Returns True when the process exits with code 0 or the shell handed the file to a program
+    ''' already running, and False when it cannot be started.
     ''' </summary>
     Function ShellExecute_Wait_Net(ByVal lpFile As String,
                                    Optional ByVal lpOperation As String = Nothing,
@@ -153,6 +155,8 @@ Module m_Shell
         Catch
             Return False
         End Try
+        ' No process was started, so there is nothing to wait for.
+        If pr Is Nothing Then Return True
 
         If useDoEvent Then
             Do While Not pr.HasExited
@@ -255,6 +259,8 @@ Module m_Shell
         Catch
             Return ExecuteStatus.res_CANCEL
         End Try
+        ' No process was started, so there is nothing to wait for.
+        If pr Is Nothing Then Return ExecuteStatus.res_OK
 
         If useDoEvent Then
             Do While Not pr.HasExited
@@ -371,11 +377,13 @@ Module m_Shell
     End Function
 
     ''' <summary>
-    ''' Repeats the search after each close request, so it returns only once no window title
-    ''' contains proga.
+    ''' Repeats the search after each close request, so it returns once no window title contains
+    ''' proga, or when a window found is still there 10 seconds after the request.
     ''' </summary>
     Sub KillProga(proga As String)
 
+        Dim hwndClosing As IntPtr
+        Dim dateSave As Date
         Do
             TargetName = proga
             hwndEnumTarget = IntPtr.Zero
@@ -383,7 +391,14 @@ Module m_Shell
             If hwndEnumTarget = IntPtr.Zero Then
                 Exit Do
             Else
-                EndTask(hwndEnumTarget)
+                hwndClosing = hwndEnumTarget
+                EndTask(hwndClosing)
+                ' A disabled window gets no request, and a window may refuse to close.
+                dateSave = Now
+                Do While IsWindow(hwndClosing)
+                    If DateDiff(DateInterval.Second, dateSave, Now) > 10 Then Exit Sub
+                    Application.DoEvents()
+                Loop
             End If
         Loop
 
@@ -396,7 +411,7 @@ Module m_Shell
         Const GWL_STYLE = (-16)
         Const WS_DISABLED = &H8000000
 
-        If IsWindow(TargetHwnd) AndAlso Not (GetWindowLong(TargetHwnd, GWL_STYLE) And WS_DISABLED) Then
+        If IsWindow(TargetHwnd) AndAlso (GetWindowLong(TargetHwnd, GWL_STYLE) And WS_DISABLED) = 0 Then
             ' Cancels any menu or mouse capture mode before asking the window to close. Posted
             ' messages are only queued, so the window may still exist when this returns.
             PostMessage(TargetHwnd, WM_CANCELMODE, 0, IntPtr.Zero)

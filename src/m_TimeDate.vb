@@ -85,7 +85,7 @@ Module m_TimeDate
     'Time and Date stuff
     Public Declare Function DosDateTimeToFileTime Lib "kernel32" (ByVal wFatDate As Short,
                         ByVal wFatTime As Short,
-                        ByRef lpFileTime As FILETIME) As Long
+                        ByRef lpFileTime As FILETIME) As Boolean
     Public Declare Function FileTimeToLocalFileTime Lib "kernel32" (ByRef lpFileTime As FILETIME,
                         ByRef lpLocalFileTime As FILETIME) As Boolean
     Public Declare Function FileTimeToSystemTime Lib "kernel32" (ByRef lpFileTime As FILETIME,
@@ -273,6 +273,7 @@ Module m_TimeDate
     '   sDate As String - String expression representing a date/time value. For those times when LCID is needed
     '  but not given use "" to replace LCID
     'Usage:    Dim dtmLetterDate as Date = DateFromString(txtLetterDate.text)
+    '          Text that is not a date throws the error VarDateFromStr reports (e.g. DISP_E_TYPEMISMATCH).
     '=============================================================================================================
     Public Function DateFromString(ByVal sDateIn As String) As Date
         'The VarDateFromStr routine converts a STRING to a Date. This can be used to verify if a value
@@ -283,6 +284,7 @@ Module m_TimeDate
         ' Parsing follows the user's regional settings. "01/02/2003" becomes 2 January under a
         ' month-first locale and 1 February under a day-first one.
         lRetval = VarDateFromStr(sDateIn, GetUserDefaultLCID(), &H80000000, dtOut)
+        If lRetval <> 0 Then Marshal.ThrowExceptionForHR(lRetval)
         'GetUserDefaultLCID will check your LCID. LOCALE_USER_DEFAULT gives invalid results
         Return dtOut
     End Function

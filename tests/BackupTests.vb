@@ -59,6 +59,8 @@ Module BackupTests
             Action_Backup(page.Handle)
             Same(5, SendMessage(bar, PBM_GETRANGE, 0, IntPtr.Zero), "the bar's range")
             Same(5, SendMessage(bar, PBM_GETPOS, 0, IntPtr.Zero), "the bar's position")
+            SetProrressRange(bar, 0, 40000)
+            Same(40000, SendMessage(bar, PBM_GETRANGE, 0, IntPtr.Zero), "a range above 32767")
         End Using
         Same("EmailTemplates.ini,IncomingMethods_conf.dat,Language,Mail2Fax_conf.dat,settings.ini", String.Join(",", IO.Directory.GetFileSystemEntries(IO.Path.Combine(location, "Set")).Select(Function(p) IO.Path.GetFileName(p)).OrderBy(Function(n) n)), "backup files")
     End Sub
@@ -78,6 +80,16 @@ Module BackupTests
             Same(bad(2), TakeMessageBox(), "message for [" & bad(0) & "] [" & bad(1) & "]")
             Check(ItemEnabled(1024), "the page went on for [" & bad(0) & "] [" & bad(1) & "]")
         Next
+        ' A name no folder can have stops the backup with the error and gives the page back.
+        SetItemText(1023, location)
+        SetItemText(1026, "a*b")
+        Press(BTN_NEXT)
+        Check(TakeMessageBox().Contains(location & "\a*b"), "the error does not name the folder")
+        WaitFor(Function() ItemEnabled(1026), "the page's inputs")
+        Check(GetDlgItem(Page(), 1026) <> IntPtr.Zero, "the page went on")
+        SetItemText(1026, "ab")
+        PressAndWaitFor(BTN_NEXT, 1033)
+        Check(IO.Directory.Exists(location & "\ab"), "no backup with the mended name")
     End Sub
 
 End Module

@@ -50,6 +50,18 @@ Module DialogTests
                                          Return d.ShowDialog(New NativeWindow)
                                      End Function, "Save the notes", "typed", IDOK), "OK without file types")
         Same(start & "\typed.ini", d.File, "File with DefaultExt")
+        ' Shown again, the same object gives the window of the dialog now open, not of the closed one.
+        Dim first As IntPtr
+        Same(DialogResult.OK, Answer(Function()
+                                         d = New IVistaSaveFileDialog With {.InitialFolder = start, .Title = "Save the notes"}
+                                         AddHandler d.OnFolderChanging, Sub()
+                                                                            If first <> IntPtr.Zero Then Return
+                                                                            first = d.hwnd
+                                                                            PostMessage(first, WM_COMMAND, IDCANCEL, IntPtr.Zero)
+                                                                        End Sub
+                                         Same(DialogResult.Cancel, d.ShowDialog(New NativeWindow), "first show")
+                                         Return d.ShowDialog(New NativeWindow)
+                                     End Function, "Save the notes", "again", IDOK, Sub(dialog) Check(dialog = d.hwnd, "hwnd is not the open dialog's")), "OK shown again")
     End Sub
 
     ''' <summary>

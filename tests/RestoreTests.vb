@@ -88,6 +88,19 @@ Module RestoreTests
         Same(RegistryValueKind.DWord, Registry.LocalMachine.OpenSubKey("SOFTWARE\SolmeNex\T38Modem\IncomingMethods\Method1").GetValueKind("Retries"), "kind of a number after restore")
     End Sub
 
+    Public Sub KeyThatCannotBeMadeIsNotRestoredAndPrivilegesGoOff()
+        Dim backup As String = MakeBackup("BelraTix restore key", New ModuleWizard.BackupOptions With {.m_save_IncomingMethods = True})
+        Dim hKey As IntPtr, saved As String = IO.Path.Combine(backup, "saved.dat")
+        RegOpenKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex", 0, &H20019, hKey)
+        Try
+            Same(1314, RegSaveKey(hKey, saved, IntPtr.Zero), "saving without SeBackupPrivilege")
+            Check(Not RegistryRestoreKey(HKEY_LOCAL_MACHINE, "SOFTWARE\" & New String("k"c, 300), IO.Path.Combine(backup, "IncomingMethods_conf.dat"), False, True), "restored into a key name the registry refuses")
+            Same(1314, RegSaveKey(hKey, saved, IntPtr.Zero), "saving after that restore")
+        Finally
+            RegCloseKey(hKey)
+        End Try
+    End Sub
+
     Public Sub SourcePageRefusesBadFoldersGoesBackAndBrowses()
         Dim empty As String = NewFolder("BelraTix restore source")
         StartAndGoTo(1005)
