@@ -210,6 +210,7 @@ Module m_Shell
                 GetExitCodeProcess(processHandle, result)
                 System.Windows.Forms.Application.DoEvents()
             Loop While result = STILL_ACTIVE
+            CloseHandle(processHandle)
         Catch
         End Try
     End Sub
@@ -229,6 +230,7 @@ Module m_Shell
                 GetExitCodeProcess(processHandle, result)
                 System.Windows.Forms.Application.DoEvents()
             Loop While result = STILL_ACTIVE
+            CloseHandle(processHandle)
         Catch
         End Try
     End Sub
