@@ -1297,7 +1297,7 @@ Module ModuleWizard
             ' The progress bar is the first msctls_progress32 child of the page. Its range is the
             ' step count, and each item below adds 1 to the bar's current position.
             hWnd_Progress = FindWindowEx(hwndDlg, IntPtr.Zero, "msctls_progress32", vbNullString)
-            Call SetProrressRange(hWnd_Progress, 0, GetNumberOfSteps_Backup())
+            Call SetProgressRange(hWnd_Progress, 0, GetNumberOfSteps_Backup())
         End If
 
         ' Устанавливает путь куда будет производиться бэкап
@@ -1518,7 +1518,7 @@ Module ModuleWizard
 
         If hwndDlg <> IntPtr.Zero Then
             hWnd_Progress = FindWindowEx(hwndDlg, IntPtr.Zero, "msctls_progress32", vbNullString)
-            Call SetProrressRange(hWnd_Progress, 0, GetNumberOfSteps_Restore())
+            Call SetProgressRange(hWnd_Progress, 0, GetNumberOfSteps_Restore())
         End If
 
         ' [*] Restore License Key

@@ -26,15 +26,15 @@ Module m_ProgressBar
 	' End Constants 
 
 	'Progress Bar routines 
-	Public Sub SetProrressRange(ByVal hwndProrress As System.IntPtr, ByVal lMin As Integer, ByVal lMax As Integer)
+	Public Sub SetProgressRange(ByVal hwndProgress As System.IntPtr, ByVal lMin As Integer, ByVal lMax As Integer)
 		On Error Resume Next
 		Dim lRange As Integer
 		' PBM_SETRANGE packs min into the low word and max into the high word, each cut to 16
 		' bits. Min 0 and max 300 give &H012C0000.
 		lRange = (lMin And &HFFFF) Or ((lMax And &HFFFF) << 16)
 		' A zero handle sends nothing.
-		If hwndProrress <> System.IntPtr.Zero Then
-			Call SendMessage(hwndProrress, PBM_SETRANGE, 0, CType(lRange, System.IntPtr))
+		If hwndProgress <> System.IntPtr.Zero Then
+			Call SendMessage(hwndProgress, PBM_SETRANGE, 0, CType(lRange, System.IntPtr))
 		End If
 	End Sub
 

@@ -1,10 +1,7 @@
 Module m_Window
 
-#Region "WS_"
-    Public Const WS_CANCELMODE As Integer = 31&
-#End Region
-
 #Region "WM_"
+    Public Const WM_CANCELMODE As Integer = 31&
     Public Const WM_GETFONT As Integer = &H31
     Public Const WM_GETTEXT As Integer = &HD
     Public Const WM_GETTEXTLENGTH As Integer = &HE

@@ -59,7 +59,7 @@ Module BackupTests
             Action_Backup(page.Handle)
             Same(5, SendMessage(bar, PBM_GETRANGE, 0, IntPtr.Zero), "the bar's range")
             Same(5, SendMessage(bar, PBM_GETPOS, 0, IntPtr.Zero), "the bar's position")
-            SetProrressRange(bar, 0, 40000)
+            SetProgressRange(bar, 0, 40000)
             Same(40000, SendMessage(bar, PBM_GETRANGE, 0, IntPtr.Zero), "a range above 32767")
         End Using
         Same("EmailTemplates.ini,IncomingMethods_conf.dat,Language,Mail2Fax_conf.dat,settings.ini", String.Join(",", IO.Directory.GetFileSystemEntries(IO.Path.Combine(location, "Set")).Select(Function(p) IO.Path.GetFileName(p)).OrderBy(Function(n) n)), "backup files")
