@@ -15,7 +15,7 @@ Module ModuleFindWindow
     ''' Module-level result shared by every search. It holds the handle from the latest FindMyWindow
     ''' call.
     ''' </summary>
-    Private hwndEnumTarget As Long
+    Private hwndEnumTarget As IntPtr
     ' lParam = 0 -> FindBackupRestoreWizard
     ' lParam = 1 -> SetupCenter
 
@@ -34,12 +34,6 @@ Module ModuleFindWindow
     ' See if this is the window we are looking for.
     Private Function EnumProc(ByVal app_hwnd As IntPtr, ByVal lParam As Integer) As Boolean
         Dim modemSetupFound, backupRestoreWizardFoundChild As IntPtr
-        ' Get the window's text.
-        Dim aClass As String
-        aClass = StrDup(256, Chr(0))
-        Dim class_chars As Integer
-        class_chars = GetWindowText(app_hwnd, aClass, Len(aClass) + 1)
-        aClass = aClass.Substring(0, class_chars)
 
         If lParam = 0 Then
             ' IntPtr.Zero as the start child and Nothing as the class search direct children of
