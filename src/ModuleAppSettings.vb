@@ -84,8 +84,7 @@ Friend Module ModuleAppSettings
         Dim hRoot As IntPtr = New IntPtr(HKEY_LOCAL_MACHINE)
         Dim keyName As String
         Dim subKey As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall"
-        ' &H20019 is KEY_READ.
-        ret = RegOpenKeyEx(hRoot, subKey, 0, &H20019, hKey)
+        ret = RegOpenKeyEx(hRoot, subKey, 0, KEY_READ, hKey)
         If ret <> ERROR_SUCCESS Then
             Return ""
         End If

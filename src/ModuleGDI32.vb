@@ -108,7 +108,7 @@ Module ModuleGDI32
         ' RGBQUAD slots in BITMAPINFO2 are unused.
         biBits.bmiHeader.biBitCount = ILC_COLOR32 ' 32 bit
         biBits.bmiHeader.biCompression = BI_RGB
-        lngDIBSecHdl = CreateDIBSection(0, biBits, 0, dwAddrOfBits, 0, &H0)
+        lngDIBSecHdl = CreateDIBSection(0, biBits, DIB_RGB_COLORS, dwAddrOfBits, 0, &H0)
         BMPHDL = 0
         ' The old bitmap is kept so it can be put back before the DC is deleted.
         lngBMP_old = SelectObject(lngDesDC, lngDIBSecHdl)
@@ -144,7 +144,7 @@ Module ModuleGDI32
         biBits.bmiHeader.biPlanes = 1
         biBits.bmiHeader.biBitCount = ILC_COLOR32 ' 32 bit
         biBits.bmiHeader.biCompression = BI_RGB
-        lngDIBSecHdl = CreateDIBSection(0, biBits, 0, dwAddrOfBits, 0, &H0)
+        lngDIBSecHdl = CreateDIBSection(0, biBits, DIB_RGB_COLORS, dwAddrOfBits, 0, &H0)
         BMPHDL = 0
         lngBMP_old = SelectObject(lngDesDC, lngDIBSecHdl)
         DrawIconEx(lngDesDC, 0, 0, lngIcon, ILC_COLOR16, ILC_COLOR16, 0, 0, DI_NORMAL)

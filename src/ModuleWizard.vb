@@ -491,10 +491,10 @@ Module ModuleWizard
                             ' length, the buffer gets length + 1 NUL characters to leave room for
                             ' the terminator, and Left drops the padding. For "C:\Data" the length
                             ' is 7 and the buffer 8.
-                            intResultEdit = SendMessage(GetDlgItem(hwndDlg, 1023), 14, 0, IntPtr.Zero)
+                            intResultEdit = SendMessage(GetDlgItem(hwndDlg, 1023), WM_GETTEXTLENGTH, 0, IntPtr.Zero)
                             If intResultEdit > 0 Then
                                 dlgPage3_BackupPath = StrDup(intResultEdit + 1, ChrW(0))
-                                SendMessage_String(GetDlgItem(hwndDlg, 1023), 13, intResultEdit + 1, dlgPage3_BackupPath)
+                                SendMessage_String(GetDlgItem(hwndDlg, 1023), WM_GETTEXT, intResultEdit + 1, dlgPage3_BackupPath)
                                 ' The location is trimmed. The folder name read below is not
                                 ' trimmed, so its spaces are kept.
                                 dlgPage3_BackupPath = Trim(Left(dlgPage3_BackupPath, intResultEdit))
@@ -511,10 +511,10 @@ Module ModuleWizard
                                 ' DlgPage3_BackupPath - OK
                                 params.m_backup.m_location = dlgPage3_BackupPath
                                 dlgPage3_BackupPath = ""
-                                intResultEdit = SendMessage(GetDlgItem(hwndDlg, 1026), 14, 0, IntPtr.Zero)
+                                intResultEdit = SendMessage(GetDlgItem(hwndDlg, 1026), WM_GETTEXTLENGTH, 0, IntPtr.Zero)
                                 If intResultEdit > 0 Then
                                     dlgPage3_BackupPath = StrDup(intResultEdit + 1, ChrW(0))
-                                    SendMessage_String(GetDlgItem(hwndDlg, 1026), 13, intResultEdit + 1, dlgPage3_BackupPath)
+                                    SendMessage_String(GetDlgItem(hwndDlg, 1026), WM_GETTEXT, intResultEdit + 1, dlgPage3_BackupPath)
                                     dlgPage3_BackupPath = Left(dlgPage3_BackupPath, intResultEdit)
                                 End If
                                 If Len(dlgPage3_BackupPath) = 0 Then
@@ -537,10 +537,10 @@ Module ModuleWizard
                                     EnableWindow(GetDlgItem(hwndDlg, 1025), False)
                                     EnableWindow(GetDlgItem(hwndDlg, 1026), False)
                                     ' No wizard buttons are usable while the backup runs. On
-                                    ' Vista, mask 16 is hidden with a zero state; older systems
+                                    ' Vista, Cancel is hidden with a zero state; older systems
                                     ' disable the Cancel control instead.
                                     SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 0)
-                                    If sys_WinVista = True Then SendMessage(GetParent(hwndDlg), PSM_SHOWWIZBUTTONS, 0, 16) Else EnableWindow(GetDlgItem(GetParent(hwndDlg), IDCANCEL), False)
+                                    If sys_WinVista = True Then SendMessage(GetParent(hwndDlg), PSM_SHOWWIZBUTTONS, 0, PSWIZB_CANCEL) Else EnableWindow(GetDlgItem(GetParent(hwndDlg), IDCANCEL), False)
                                     ' -1 keeps the wizard on this page while the backup runs. The
                                     ' page only advances when Action_Backup presses Next again.
                                     SetWindowLong(hwndDlg, DWL_MSGRESULT, -1)
@@ -562,10 +562,10 @@ Module ModuleWizard
                 ' cancelled dialog leaves the edit unchanged.
                 If LOWORD(wParam) = 1024 And (HIWORD(wParam) = BN_CLICKED) Then
                     ' BrowseFolder
-                    intResultEdit = SendMessage(GetDlgItem(hwndDlg, 1023), 14, 0, IntPtr.Zero)
+                    intResultEdit = SendMessage(GetDlgItem(hwndDlg, 1023), WM_GETTEXTLENGTH, 0, IntPtr.Zero)
                     If intResultEdit > 0 Then
                         dlgPage3_BackupPath = StrDup(intResultEdit + 1, ChrW(0))
-                        SendMessage_String(GetDlgItem(hwndDlg, 1023), 13, intResultEdit + 1, dlgPage3_BackupPath)
+                        SendMessage_String(GetDlgItem(hwndDlg, 1023), WM_GETTEXT, intResultEdit + 1, dlgPage3_BackupPath)
                         dlgPage3_BackupPath = Trim(Left(dlgPage3_BackupPath, intResultEdit))
                     End If
                     If sys_WinVista = True Then
@@ -690,9 +690,9 @@ Module ModuleWizard
                             End If
                         End If
                         SendMessage_String(GetDlgItem(hwndDlg, 1037), WM_SETTEXT, 0, strTMP)
-                    Case -208
-                        ' On this notification, Explorer opens location\folder if "Show backup
-                        ' files" is still checked.
+                    Case PSN_WIZFINISH
+                        ' On Finish, Explorer opens location\folder if "Show backup files" is
+                        ' still checked.
                         If (SendMessage(GetDlgItem(hwndDlg, 1039), BM_GETCHECK, 0, IntPtr.Zero) And BST_CHECKED) <> 0 Then
                             ShellExplorerFolder(IO.Path.Combine(params.m_backup.m_location, params.m_backup.m_folder))
                         End If
@@ -746,10 +746,10 @@ Module ModuleWizard
                         SetWindowLong(hwndDlg, DWL_MSGRESULT, IIf(sys_WinVista = True, 202, 102))
                         bResult = True
                     Case PSN_WIZNEXT
-                        intResultEdit = SendMessage(GetDlgItem(hwndDlg, 1041), 14, 0, IntPtr.Zero)
+                        intResultEdit = SendMessage(GetDlgItem(hwndDlg, 1041), WM_GETTEXTLENGTH, 0, IntPtr.Zero)
                         If intResultEdit > 0 Then
                             strTMP = StrDup(intResultEdit + 1, ChrW(0))
-                            SendMessage_String(GetDlgItem(hwndDlg, 1041), 13, intResultEdit + 1, strTMP)
+                            SendMessage_String(GetDlgItem(hwndDlg, 1041), WM_GETTEXT, intResultEdit + 1, strTMP)
                             strTMP = Trim(Left(strTMP, intResultEdit))
                         End If
                         If Len(strTMP) = 0 Then
@@ -819,10 +819,10 @@ Module ModuleWizard
                 ' folder exists, and a cancel leaves the edit unchanged.
                 If LOWORD(wParam) = 1042 And (HIWORD(wParam) = BN_CLICKED) Then
                     ' BrowseFolder
-                    intResultEdit = SendMessage(GetDlgItem(hwndDlg, 1041), 14, 0, IntPtr.Zero)
+                    intResultEdit = SendMessage(GetDlgItem(hwndDlg, 1041), WM_GETTEXTLENGTH, 0, IntPtr.Zero)
                     If intResultEdit > 0 Then
                         strTMP = StrDup(intResultEdit + 1, ChrW(0))
-                        SendMessage_String(GetDlgItem(hwndDlg, 1041), 13, intResultEdit + 1, strTMP)
+                        SendMessage_String(GetDlgItem(hwndDlg, 1041), WM_GETTEXT, intResultEdit + 1, strTMP)
                         strTMP = Trim(Left(strTMP, intResultEdit))
                     End If
                     If sys_WinVista = True Then
@@ -965,7 +965,7 @@ Module ModuleWizard
                                 SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, 0)
                                 ' Locks the wizard during the restore the same way as the backup
                                 ' page: no buttons, and Cancel hidden or disabled.
-                                If sys_WinVista = True Then SendMessage(GetParent(hwndDlg), PSM_SHOWWIZBUTTONS, 0, 16) Else EnableWindow(GetDlgItem(GetParent(hwndDlg), IDCANCEL), False)
+                                If sys_WinVista = True Then SendMessage(GetParent(hwndDlg), PSM_SHOWWIZBUTTONS, 0, PSWIZB_CANCEL) Else EnableWindow(GetDlgItem(GetParent(hwndDlg), IDCANCEL), False)
                                 SetWindowLong(hwndDlg, DWL_MSGRESULT, -1)
                                 bResult = True
                                 ' Same timer hand-off as the backup page. Tag carries the page
@@ -1245,9 +1245,9 @@ Module ModuleWizard
                     End If
                 End If
             Case PSCB_INITIALIZED
-                ' On Vista, the same bit is cleared again on the created window through index -16.
+                ' On Vista, the same bit is cleared again in the created window's style.
                 If sys_WinVista = True Then
-                    SetWindowLong(hwndDlg, -16, GetWindowLong(hwndDlg, -16) And Not &H80000)
+                    SetWindowLong(hwndDlg, GWL_STYLE, GetWindowLong(hwndDlg, GWL_STYLE) And Not &H80000)
                 End If
                 CreateTheButton(hwndDlg, 0, 0, 0, 0, &H40000001, WINDOWTITLE_BACKUP_RESTORE_WIZARD_CHILD)
         End Select
@@ -1294,9 +1294,9 @@ Module ModuleWizard
         ' Устанавливает шаг (0-6)
 
         If hwndDlg <> IntPtr.Zero Then
-            ' The progress bar is the first msctls_progress32 child of the page. Its range is the
+            ' The progress bar is the first PROGRESS_CLASS child of the page. Its range is the
             ' step count, and each item below adds 1 to the bar's current position.
-            hWnd_Progress = FindWindowEx(hwndDlg, IntPtr.Zero, "msctls_progress32", vbNullString)
+            hWnd_Progress = FindWindowEx(hwndDlg, IntPtr.Zero, PROGRESS_CLASS, vbNullString)
             Call SetProgressRange(hWnd_Progress, 0, GetNumberOfSteps_Backup())
         End If
 
@@ -1317,7 +1317,7 @@ Module ModuleWizard
                         EnableWindow(GetDlgItem(hwndDlg, intIndex), True)
                     Next
                     SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, PSWIZB_BACK Or PSWIZB_NEXT)
-                    If sys_WinVista = True Then SendMessage(GetParent(hwndDlg), PSM_SHOWWIZBUTTONS, 16, 16) Else EnableWindow(GetDlgItem(GetParent(hwndDlg), IDCANCEL), True)
+                    If sys_WinVista = True Then SendMessage(GetParent(hwndDlg), PSM_SHOWWIZBUTTONS, PSWIZB_CANCEL, PSWIZB_CANCEL) Else EnableWindow(GetDlgItem(GetParent(hwndDlg), IDCANCEL), True)
                 End If
                 Exit Sub
             End Try
@@ -1441,17 +1441,17 @@ Module ModuleWizard
 
         If hwndDlg <> IntPtr.Zero Then
             ' Undoes the lock set by the Next handler. Back and Next come back, and Cancel is
-            ' shown again through mask 16 on Vista or re-enabled as a control on older systems.
+            ' shown again on Vista or re-enabled as a control on older systems.
             SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, PSWIZB_BACK Or PSWIZB_NEXT)
             If sys_WinVista = True Then
-                SendMessage(GetParent(hwndDlg), PSM_SHOWWIZBUTTONS, 16, 16)
+                SendMessage(GetParent(hwndDlg), PSM_SHOWWIZBUTTONS, PSWIZB_CANCEL, PSWIZB_CANCEL)
             Else
                 EnableWindow(GetDlgItem(GetParent(hwndDlg), IDCANCEL), True)
             End If
             ' Presses Next on the wizard so the page's own Next handler runs a second time.
             ' Because that page's inputs are still disabled, the second pass skips validation and
             ' the wizard advances to the completion page.
-            SendMessage(GetParent(hwndDlg), PSM_PRESSBUTTON, 1, 0)
+            SendMessage(GetParent(hwndDlg), PSM_PRESSBUTTON, PSBTN_NEXT, 0)
         End If
 
     End Sub
@@ -1517,7 +1517,7 @@ Module ModuleWizard
         ' Устанавливает шаг (0-6)
 
         If hwndDlg <> IntPtr.Zero Then
-            hWnd_Progress = FindWindowEx(hwndDlg, IntPtr.Zero, "msctls_progress32", vbNullString)
+            hWnd_Progress = FindWindowEx(hwndDlg, IntPtr.Zero, PROGRESS_CLASS, vbNullString)
             Call SetProgressRange(hWnd_Progress, 0, GetNumberOfSteps_Restore())
         End If
 
@@ -1696,13 +1696,13 @@ Module ModuleWizard
             ' to the page.
             SendMessage(GetParent(hwndDlg), PSM_SETWIZBUTTONS, 0, PSWIZB_BACK Or PSWIZB_NEXT)
             If sys_WinVista = True Then
-                SendMessage(GetParent(hwndDlg), PSM_SHOWWIZBUTTONS, 16, 16)
+                SendMessage(GetParent(hwndDlg), PSM_SHOWWIZBUTTONS, PSWIZB_CANCEL, PSWIZB_CANCEL)
             Else
                 EnableWindow(GetDlgItem(GetParent(hwndDlg), IDCANCEL), True)
             End If
             ' Same hand-back as in Action_Backup. The restore-options page sees 1070 disabled and
             ' lets the wizard advance to the completion page.
-            SendMessage(GetParent(hwndDlg), PSM_PRESSBUTTON, 1, 0)
+            SendMessage(GetParent(hwndDlg), PSM_PRESSBUTTON, PSBTN_NEXT, 0)
         End If
 
     End Sub
@@ -1746,17 +1746,17 @@ Module ModuleWizard
         ' RegCreateKeyEx opens the key, or creates it if missing, so DoFullAccessRegistryEntry
         ' always has a key to work on. The handle is closed right away. The same key is passed
         ' below in "MACHINE\..." form.
-        RegCreateKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Modem\IncomingMethods", 0, "", REG_OPTION_NON_VOLATILE, 575, lpSecurityAttributes, hKey, lpdwDisposition)
+        RegCreateKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Modem\IncomingMethods", 0, "", REG_OPTION_NON_VOLATILE, KEY_ALL_ACCESS + KEY_WOW64_32KEY, lpSecurityAttributes, hKey, lpdwDisposition)
         RegCloseKey(hKey)
 
         DoFullAccessRegistryEntry("MACHINE\SOFTWARE\SolmeNex\T38Modem\IncomingMethods")
 
-        RegCreateKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Modem\OutgoingMethods", 0, "", REG_OPTION_NON_VOLATILE, 575, lpSecurityAttributes, hKey, lpdwDisposition)
+        RegCreateKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Modem\OutgoingMethods", 0, "", REG_OPTION_NON_VOLATILE, KEY_ALL_ACCESS + KEY_WOW64_32KEY, lpSecurityAttributes, hKey, lpdwDisposition)
         RegCloseKey(hKey)
 
         DoFullAccessRegistryEntry("MACHINE\SOFTWARE\SolmeNex\T38Modem\OutgoingMethods")
 
-        RegCreateKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Modem\Mail2Fax", 0, "", REG_OPTION_NON_VOLATILE, 575, lpSecurityAttributes, hKey, lpdwDisposition)
+        RegCreateKeyEx(HKEY_LOCAL_MACHINE, "SOFTWARE\SolmeNex\T38Modem\Mail2Fax", 0, "", REG_OPTION_NON_VOLATILE, KEY_ALL_ACCESS + KEY_WOW64_32KEY, lpSecurityAttributes, hKey, lpdwDisposition)
         RegCloseKey(hKey)
 
         DoFullAccessRegistryEntry("MACHINE\SOFTWARE\SolmeNex\T38Modem\Mail2Fax")
@@ -1785,7 +1785,7 @@ Module ModuleWizard
             Else
                 ' Both messages are posted, not sent, so a window that does not respond cannot
                 ' block this loop. The wait below decides when to give up.
-                PostMessage(hWnd, 31, 0, 0)
+                PostMessage(hWnd, WM_CANCELMODE, 0, 0)
                 PostMessage(hWnd, WM_CLOSE, 0, 0)
             End If
             System.Windows.Forms.Application.DoEvents()

@@ -799,7 +799,7 @@ Module m_Authorization
         Dim dwAccess As Integer
         dwRes = GetSecurityPermissions(RegistryPath, SE_OBJECT_TYPE.SE_REGISTRY_KEY, ConstructUniversalAndNTWellKnownSids("Administrators"), dwAccess)
         If dwRes = ERROR_SUCCESS Then
-            If (dwAccess And &H2) <> 0 Then 'KEY_SET_VALUE
+            If (dwAccess And KEY_SET_VALUE) <> 0 Then
                 AllowSetValue = True
             End If
         End If
@@ -811,16 +811,16 @@ Module m_Authorization
         Dim dwAccess As Integer
 
         If Not UseSetAccess Then
-            dwRes = AddAceToObjectsSecurityDescriptor(RegistryPath, SE_OBJECT_TYPE.SE_REGISTRY_KEY, ConstructUniversalAndNTWellKnownSids("Administrators"), &H2, _
+            dwRes = AddAceToObjectsSecurityDescriptor(RegistryPath, SE_OBJECT_TYPE.SE_REGISTRY_KEY, ConstructUniversalAndNTWellKnownSids("Administrators"), KEY_SET_VALUE, _
                                                       CType(IIf(AllowSetValue, ACCESS_MODE.GRANT_ACCESS, ACCESS_MODE.DENY_ACCESS), ACCESS_MODE), _
                                                       CONTAINER_INHERIT_ACE + OBJECT_INHERIT_ACE)
         Else
             dwRes = GetSecurityPermissions(RegistryPath, SE_OBJECT_TYPE.SE_REGISTRY_KEY, ConstructUniversalAndNTWellKnownSids("Administrators"), dwAccess)
             If dwRes = ERROR_SUCCESS Then
                 If AllowSetValue Then
-                    dwAccess = dwAccess Or &H2 'KEY_SET_VALUE
+                    dwAccess = dwAccess Or KEY_SET_VALUE
                 Else
-                    dwAccess = dwAccess And Not &H2 'KEY_SET_VALUE
+                    dwAccess = dwAccess And Not KEY_SET_VALUE
                 End If
                 dwRes = AddAceToObjectsSecurityDescriptor(RegistryPath, SE_OBJECT_TYPE.SE_REGISTRY_KEY, ConstructUniversalAndNTWellKnownSids("Administrators"), dwAccess, ACCESS_MODE.SET_ACCESS, CONTAINER_INHERIT_ACE + OBJECT_INHERIT_ACE)
             End If

@@ -129,9 +129,9 @@ Module m_Menu
 			hSubMenu = GetSubMenu(hSubMenu, subMenuIndex)
 		End If
 		If hSubMenu <> IntPtr.Zero Then
-			' byCommand True sends flag 0 (MF_BYCOMMAND), so the IDs are command IDs. Otherwise
+			' byCommand True sends MF_BYCOMMAND, so the IDs are command IDs. Otherwise
 			' the IDs are positions. IIf returns Object, so the result is converted to UInt32.
-			CheckMenuRadioItem(hSubMenu, idFirst, idLast, mnuItem, CType(IIf(byCommand, 0L, MF_BYPOSITION), UInt32))
+			CheckMenuRadioItem(hSubMenu, idFirst, idLast, mnuItem, CType(IIf(byCommand, MF_BYCOMMAND, MF_BYPOSITION), UInt32))
 		End If
 	End Sub
 

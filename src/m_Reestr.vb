@@ -687,9 +687,9 @@ ErrHandler:    'Gets executed ONLY when an error occurs.
         End If
 
 
-        ' Only ERROR_FILE_NOT_FOUND (2) means absent. Any other result, such as
-        ' ERROR_ACCESS_DENIED (5), is reported as existing.
-        If lRetVal <> 2 Then
+        ' Only ERROR_FILE_NOT_FOUND means absent. Any other result, such as ERROR_ACCESS_DENIED, is
+        ' reported as existing.
+        If lRetVal <> ERROR_FILE_NOT_FOUND Then
             bRetVal = True
         End If
 
@@ -733,8 +733,7 @@ ErrHandler:    'Gets executed ONLY when an error occurs.
         End If
 
         If lRetVal = ERROR_SUCCESS Then
-            ' 40 is &H28: TOKEN_ADJUST_PRIVILEGES (&H20) plus TOKEN_QUERY (&H8).
-            rc = m_Authorization.OpenProcessToken(Process.GetCurrentProcess().Handle, 40, hToken)  ' TOKEN_QUERY Or TOKEN_ADJUST_PRIVILEGES
+            rc = m_Authorization.OpenProcessToken(Process.GetCurrentProcess().Handle, TOKEN_QUERY Or TOKEN_ADJUST_PRIVILEGES, hToken)
             If Not rc Then
                 lRetVal = Err.LastDllError
             Else
@@ -792,7 +791,7 @@ ErrHandler:
 
         If Not IO.File.Exists(lpFile) Then Exit Function
 
-        rc = m_Authorization.OpenProcessToken(Process.GetCurrentProcess().Handle, 40, hToken)  ' TOKEN_QUERY Or TOKEN_ADJUST_PRIVILEGES
+        rc = m_Authorization.OpenProcessToken(Process.GetCurrentProcess().Handle, TOKEN_QUERY Or TOKEN_ADJUST_PRIVILEGES, hToken)
         If Not rc Then
             lRetVal = Err.LastDllError
         Else

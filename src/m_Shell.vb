@@ -499,8 +499,7 @@ Module m_Shell
             su.wShowWindow = SW_HIDE
         End If
 
-        ' The creation flag 32 passed below equals NORMAL_PRIORITY_CLASS, and handles are
-        ' inherited by the child.
+        ' Handles are inherited by the child.
         pi = New PROCESS_INFORMATION
 
         'Execute the command
@@ -509,7 +508,7 @@ Module m_Shell
                             IntPtr.Zero, _
                             IntPtr.Zero, _
                             True, _
-                            32, _
+                            NORMAL_PRIORITY_CLASS, _
                             IntPtr.Zero, _
                             sCurrentDirectory, _
                             su, _
