@@ -97,16 +97,15 @@ Module ModuleGDI32
         lngDesDC = CreateCompatibleDC(lngSkinDC)
         ' create DIBsection * HBITMAP includes the bitmap
         biBits.bmiHeader.biSize = Marshal.SizeOf(biBits.bmiHeader)
-        ' The image-list flag value 16 is reused here as the pixel size, so the bitmap is 16×16. A
-        ' row is 16 × 4 = 64 bytes, and the image is 1024 bytes.
-        biBits.bmiHeader.biWidth = ILC_COLOR16
+        ' The bitmap is 16×16: a row is 16 × 4 = 64 bytes, and the image is 1024 bytes.
+        biBits.bmiHeader.biWidth = 16
         ' A positive height gives a bottom-up DIB, so the first row in memory is the bottom line
         ' of the image.
-        biBits.bmiHeader.biHeight = ILC_COLOR16 ' tall
+        biBits.bmiHeader.biHeight = 16 ' tall
         biBits.bmiHeader.biPlanes = 1
         ' The value 32 gives 32 bits per pixel. At this depth no colour table is read, so the two
         ' RGBQUAD slots in BITMAPINFO2 are unused.
-        biBits.bmiHeader.biBitCount = ILC_COLOR32 ' 32 bit
+        biBits.bmiHeader.biBitCount = 32 ' 32 bit
         biBits.bmiHeader.biCompression = BI_RGB
         lngDIBSecHdl = CreateDIBSection(0, biBits, DIB_RGB_COLORS, dwAddrOfBits, 0, &H0)
         BMPHDL = 0
@@ -114,7 +113,7 @@ Module ModuleGDI32
         lngBMP_old = SelectObject(lngDesDC, lngDIBSecHdl)
         ' DI_NORMAL is DI_MASK Or DI_IMAGE (1 + 2 = 3). The mask is applied, so the icon's
         ' transparent pixels stay unpainted.
-        DrawIconEx(lngDesDC, 0, 0, lngIcon, ILC_COLOR16, ILC_COLOR16, 0, 0, DI_NORMAL)
+        DrawIconEx(lngDesDC, 0, 0, lngIcon, 16, 16, 0, 0, DI_NORMAL)
         BMPHDL = lngDIBSecHdl
         lngDIBSecHdl = 0
         ' The DIB must be deselected first, or deleting the DC would leave it selected into a dead
@@ -139,15 +138,15 @@ Module ModuleGDI32
         lngDesDC = CreateCompatibleDC(lngSkinDC)
         ' create DIBsection * HBITMAP includes the bitmap
         biBits.bmiHeader.biSize = Marshal.SizeOf(biBits.bmiHeader)
-        biBits.bmiHeader.biWidth = ILC_COLOR16
-        biBits.bmiHeader.biHeight = ILC_COLOR16 ' tall
+        biBits.bmiHeader.biWidth = 16
+        biBits.bmiHeader.biHeight = 16 ' tall
         biBits.bmiHeader.biPlanes = 1
-        biBits.bmiHeader.biBitCount = ILC_COLOR32 ' 32 bit
+        biBits.bmiHeader.biBitCount = 32 ' 32 bit
         biBits.bmiHeader.biCompression = BI_RGB
         lngDIBSecHdl = CreateDIBSection(0, biBits, DIB_RGB_COLORS, dwAddrOfBits, 0, &H0)
         BMPHDL = 0
         lngBMP_old = SelectObject(lngDesDC, lngDIBSecHdl)
-        DrawIconEx(lngDesDC, 0, 0, lngIcon, ILC_COLOR16, ILC_COLOR16, 0, 0, DI_NORMAL)
+        DrawIconEx(lngDesDC, 0, 0, lngIcon, 16, 16, 0, 0, DI_NORMAL)
         BMPHDL = lngDIBSecHdl
         lngDIBSecHdl = 0
         SelectObject(lngDesDC, lngBMP_old)
