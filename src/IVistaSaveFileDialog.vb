@@ -34,7 +34,7 @@ Public Class IVistaSaveFileDialog
         Dim ow As IOleWindow
         If Not m_InitDone Then
             m_InitDone = True
-            ow = CType(frm, IOleWindow)
+            ow = CType(pfd, IOleWindow)
             ow.GetWindow(m_hwnd)
         End If
         RaiseEvent OnFolderChanging()
@@ -199,14 +199,14 @@ Public Class IVistaSaveFileDialog
         End Set
     End Property
 
-    Private frm As IFileDialog
+    Private pfd As IFileDialog
     Private cstm As IFileDialogCustomize
 
     Public Sub New()
-        ' frm and cstm are the same COM object seen through two interfaces, so controls added
+        ' pfd and cstm are the same COM object seen through two interfaces, so controls added
         ' through cstm appear in the dialog shown by ShowDialog.
-        frm = New FileSaveDialogRCW
-        cstm = CType(frm, IFileDialogCustomize)
+        pfd = New FileSaveDialogRCW
+        cstm = CType(pfd, IFileDialogCustomize)
     End Sub
 
     Public Function EnableOpenDropDown(ByVal dwIDCtl As Int32) As UInt32
@@ -375,7 +375,6 @@ Public Class IVistaSaveFileDialog
 
         Dim dr As Windows.Forms.DialogResult
         If Environment.OSVersion.Version.Major >= 6 Then
-            Dim pfd As IFileDialog = frm
             Dim dwOptions As UInteger
             ' Options are OR'd onto what the reused dialog already holds. A flag set by an earlier
             ' call stays set unless it is cleared explicitly.

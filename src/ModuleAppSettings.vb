@@ -31,7 +31,7 @@ Friend Module ModuleAppSettings
         sys_Win7 = IsWin7()
         sys_x64 = Is64bit()
         process_x64 = Is64bitProcess()
-        sys_WinServer = CBool(IIf(InStr(GetWinVersion, "Windows Server") > 0, True, False))
+        sys_WinServer = InStr(GetWinVersion, "Windows Server") > 0
         path_AppData = System.IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), "SolmeNex Modem")
         path_IniFile = System.IO.Path.Combine(path_AppData, "settings.ini")
 
@@ -52,7 +52,7 @@ Friend Module ModuleAppSettings
         If System.IO.File.Exists(System.IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "SolmeNexModemConfig.exe")) = True Then
             path_App = System.Windows.Forms.Application.StartupPath
         Else
-            Dim path As String = CStr(GetSolmeNexT38ModemPathFromRegistry())
+            Dim path As String = GetSolmeNexT38ModemPathFromRegistry()
             If System.IO.File.Exists(System.IO.Path.Combine(path, "SolmeNexModemConfig.exe")) = True Then
                 path_App = path
             End If
@@ -72,7 +72,7 @@ Friend Module ModuleAppSettings
     ''' Returns InstallLocation of the first Uninstall subkey whose name starts with "SolmeNex",
     ''' ignoring case.
     ''' </summary>
-    Private Function GetSolmeNexT38ModemPathFromRegistry() As Object
+    Private Function GetSolmeNexT38ModemPathFromRegistry() As String
         Dim cbClass, index As Integer
         Dim hKey As IntPtr
         Dim ret, lenFind As Integer

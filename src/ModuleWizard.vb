@@ -1,5 +1,4 @@
 Imports System.Runtime.InteropServices
-Imports BelraTix.ModuleWizard
 Module ModuleWizard
 #Region "Declaration - Constants"
 

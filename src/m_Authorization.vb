@@ -636,7 +636,7 @@ Module m_Authorization
             ptrSecurityHandle1, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero, pSD)
         If dwRtnCode = 0 Then
             ' First call to LookupAccountSid to get the buffer sizes.
-            lookupRet = LookupAccountSid(CStr(Nothing), ptrSecurityHandle1, _
+            lookupRet = LookupAccountSid(Nothing, ptrSecurityHandle1, _
                       AcctName, accountNameSize, DomainName, domainNameSize, _
                       peUse)
             If Not lookupRet And Not (Err().LastDllError = ERROR_INSUFFICIENT_BUFFER) Then
@@ -647,7 +647,7 @@ Module m_Authorization
                 DomainName = Space(domainNameSize - 1)
                 ' Second call to LookupAccountSid gets the account and 
                 '     domain names. 
-                lookupRet = LookupAccountSid(CStr(Nothing), ptrSecurityHandle1, _
+                lookupRet = LookupAccountSid(Nothing, ptrSecurityHandle1, _
                           AcctName, accountNameSize, _
                           DomainName, domainNameSize, peUse)
 

@@ -6,7 +6,7 @@ Module m_RndFileName
         Dim IL As Integer,Tot As String
         ' Hex parts have no fixed width, so the joined string is cut, or padded with its own last
         ' characters, to 18 characters.
-        Tot = Hex(m_ND.Year) & Hex(m_ND.Month) & Hex(m_ND.Day) & Hex(m_ND.Hour) & Hex(m_ND.Minute) & Hex(m_ND.Second) & Hex(m_ND.Millisecond) & Hex(CInt(CSng(Rnd(999) * 1000)) - 1)
+        Tot = Hex(m_ND.Year) & Hex(m_ND.Month) & Hex(m_ND.Day) & Hex(m_ND.Hour) & Hex(m_ND.Minute) & Hex(m_ND.Second) & Hex(m_ND.Millisecond) & Hex(CInt(Rnd(999) * 1000) - 1)
         IL = Len(Tot)
         If IL > 18 Then
             Tot = Left(Tot, 18)
