@@ -408,9 +408,6 @@ Module m_Shell
 
     Sub EndTask(TargetHwnd As IntPtr)
 
-        Const WM_CLOSE = &H10
-        Const WM_CANCELMODE = &H1F
-        Const GWL_STYLE = (-16)
         Const WS_DISABLED = &H8000000
 
         If IsWindow(TargetHwnd) AndAlso (GetWindowLong(TargetHwnd, GWL_STYLE) And WS_DISABLED) = 0 Then
