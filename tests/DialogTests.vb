@@ -10,7 +10,7 @@ Module DialogTests
     Private Declare Function EnumChildWindows Lib "user32" (ByVal hwnd As IntPtr, ByVal lpEnumFunc As EnumWindowsProc, ByVal lParam As Integer) As Boolean
 
     Public Sub SelectFolderOpensOnInitialFolderReturnsChosenFolderCancelKeepsIt()
-        Dim start As String = NewFolderWithPicked()
+        Dim start As String = FolderWithPicked()
         Dim d As New ISelectFolderDialog With {.InitialFolder = start, .Title = "Pick a folder"}
         ' A name typed without a path is taken from the folder the dialog shows.
         Same(DialogResult.OK, Answer(Function() d.ShowDialog(New NativeWindow), "Pick a folder", "Picked", IDOK), "OK")
@@ -20,14 +20,14 @@ Module DialogTests
     End Sub
 
     Public Sub BrowseForFolderOpensOnStartFolderWithTitleCancelGivesEmpty()
-        Dim start As String = NewFolderWithPicked()
+        Dim start As String = FolderWithPicked()
         Dim title As Action(Of IntPtr) = Sub(dialog) Same("Choose a folder", WindowText(GetDlgItem(dialog, ID_BROWSETITLE)), "title")
         Same(start, Answer(Function() GetBrowseForFolder(IntPtr.Zero, start, "Choose a folder"), "Browse for Folder", Nothing, IDOK, title), "OK")
         Same("", Answer(Function() GetBrowseForFolder(IntPtr.Zero, start, "Choose a folder"), "Browse for Folder", Nothing, IDCANCEL, title), "Cancel")
     End Sub
 
     Public Sub VistaSaveFileAppliesSettingsShowsCustomControlAndRaisesFileOk()
-        Dim start As String = NewFolderWithPicked()
+        Dim start As String = FolderWithPicked()
         Dim d As IVistaSaveFileDialog = Nothing, fileOk As Boolean = False
         Dim shown As Action(Of IntPtr) = Sub(dialog)
                                              Same("notes", WindowText(GetDlgItem(dialog, ID_FILENAME)), "file name")
@@ -60,23 +60,26 @@ Module DialogTests
                                                                             PostMessage(first, WM_COMMAND, IDCANCEL, IntPtr.Zero)
                                                                         End Sub
                                          Same(DialogResult.Cancel, d.ShowDialog(New NativeWindow), "first show")
+                                         ' A title of its own, so the test answers this dialog and not the closing first one.
+                                         d.Title = "Save them again"
                                          Return d.ShowDialog(New NativeWindow)
-                                     End Function, "Save the notes", "again", IDOK, Sub(dialog) Check(dialog = d.hwnd, "hwnd is not the open dialog's")), "OK shown again")
+                                     End Function, "Save them again", "again", IDOK, Sub(dialog) Check(dialog = d.hwnd, "hwnd is not the open dialog's")), "OK shown again")
     End Sub
 
     ''' <summary>
-    ''' A new empty folder with an empty subfolder Picked.
+    ''' A folder with a subfolder Picked. Made once and kept: the shell's folder browser drops its
+    ''' tree item for a folder when news of that folder's removal reaches it late.
     ''' </summary>
-    Private Function NewFolderWithPicked() As String
-        Dim path As String = NewFolder("BelraTix dialogs")
+    Private Function FolderWithPicked() As String
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "BelraTix dialogs")
         IO.Directory.CreateDirectory(path & "\Picked")
         Return path
     End Function
 
     ''' <summary>
-    ''' Runs show on an STA thread, waits for its dialog, checks the caption, lets look check it,
+    ''' Runs show on an STA thread, waits for its dialog with this caption, lets look check it,
     ''' types into the file name edit, presses the button and returns what show returned. On any
-    ''' failure the dialog is cancelled.
+    ''' failure the open dialog is cancelled.
     ''' </summary>
     Private Function Answer(Of T)(ByVal show As Func(Of T), ByVal caption As String, ByVal typed As String, ByVal button As Integer, Optional ByVal look As Action(Of IntPtr) = Nothing) As T
         Dim result As T = Nothing, failure As Exception = Nothing, dialog As IntPtr
@@ -91,16 +94,17 @@ Module DialogTests
         thread.IsBackground = True
         thread.Start()
         Try
-            WaitFor(Function() Not thread.IsAlive OrElse TopWindowWith(IDCANCEL) <> IntPtr.Zero, "the dialog", 30)
-            dialog = TopWindowWith(IDCANCEL)
+            WaitFor(Function()
+                        dialog = TopWindowWith(IDCANCEL)
+                        Return Not thread.IsAlive OrElse WindowText(dialog) = caption
+                    End Function, "the dialog titled " & caption, 30)
             Check(dialog <> IntPtr.Zero, "no dialog shown")
-            Same(caption, WindowText(dialog), "caption")
             If look IsNot Nothing Then look(dialog)
             If typed IsNot Nothing Then SendMessage_String(GetDlgItem(dialog, ID_FILENAME), WM_SETTEXT, 0, typed)
             PostMessage(dialog, WM_COMMAND, button, IntPtr.Zero)
             Check(thread.Join(30000), "the dialog did not return")
         Catch ex As Exception
-            PostMessage(dialog, WM_COMMAND, IDCANCEL, IntPtr.Zero)
+            PostMessage(TopWindowWith(IDCANCEL), WM_COMMAND, IDCANCEL, IntPtr.Zero)
             thread.Join(30000)
             Throw If(failure, ex)
         End Try
